@@ -23,7 +23,6 @@ Public Class clsDispense
     Dim bIsDispense As Boolean
     Dim bIs1DCode As Boolean
     Dim bIsGs1Code As Boolean
-    Dim arryGenByGs1(8) As String
     Dim bIsUseScanner As Boolean
     Dim bIsCompleteAll As Boolean = False
     Dim sHerbID As String = ""
@@ -632,12 +631,10 @@ Public Class clsDispense
                     sHerbID = oDravovanGs1Barcode.HerbID
                     dRatio = oDravovanGs1Barcode.Ratio
                     dWeight = oDravovanGs1Barcode.Weight
-                    ' The array is filled before the pack number is added to sBatchNo on the next
-                    ' line, so the dispense history gets the plain batch number.
-                    arryGenByGs1 = New String() {sHerbID.ToString(), sBatchNo, dtExpiryDt.ToString("yyyyMMdd"), dWeight.ToString(), dRatio.ToString(), oDravovanGs1Barcode.Sn, oDravovanGs1Barcode.PackNo, oDravovanGs1Barcode.LabelVer}
 
                     ' sBatchNo is what the caller sees. From here on it carries the outer pack
-                    ' number, so it no longer equals arryGenByGs1(1).
+                    ' number; the dispense history takes the plain batch number through
+                    ' get2DBarCodeInsertData.
                     sBatchNo &= " 外包装序号:" & oDravovanGs1Barcode.PackNo
                     bIsGs1Code = True
                     bIsUseScanner = True
@@ -657,9 +654,8 @@ Public Class clsDispense
                     ' message.
                     If aryCode.Length = getDynBarValue("length") Then
                         ' With MixPatch set, a new scan must carry the same herb as the one
-                        ' already held in sHerbID. This compares field 0, not the configured
-                        ' item_id position.
-                        If bMixPatch AndAlso sHerbID <> aryCode(0).Trim Then
+                        ' already held in sHerbID.
+                        If bMixPatch AndAlso sHerbID <> aryCode(getDynBarValue("item_id")).Trim Then
                             MsgBox("药品编号不同", MsgBoxStyle.Exclamation, "提示")
                             Return False
                         End If
@@ -1261,11 +1257,11 @@ Public Class clsDispense
                 For i As Integer = 0 To odvDispList.Count - 1
 
                     ' Blank names are not decrypted and stay blank.
-                    If odvDispList(i)("pat_name_tc").ToString.Trim <> "" Then
-                        odvDispList(i)("pat_name_sc") = clsOther.AES_Decrypt(odvDispList(i)("pat_name_tc"), psEncryptKey)
+                    If odvDispList(i)("pat_chi_name").ToString.Trim <> "" Then
+                        odvDispList(i)("pat_chi_name") = clsOther.AES_Decrypt(odvDispList(i)("pat_chi_name"), psEncryptKey)
                     End If
-                    If odvDispList(i)("pat_name_en").ToString.Trim <> "" Then
-                        odvDispList(i)("pat_name_en") = clsOther.AES_Decrypt(odvDispList(i)("pat_name_en"), psEncryptKey)
+                    If odvDispList(i)("pat_eng_name").ToString.Trim <> "" Then
+                        odvDispList(i)("pat_eng_name") = clsOther.AES_Decrypt(odvDispList(i)("pat_eng_name"), psEncryptKey)
                     End If
 
                 Next
@@ -1461,8 +1457,6 @@ Public Class clsDispense
 
                 For j As Integer = 0 To aryBarCode.Length - 2
                     If Not String.IsNullOrEmpty(aryBarCode(j)) Then
-                        ' get2DBarCodeInsertData depends on bIsGs1Code and arryGenByGs1 from the
-                        ' most recent validateTheCode call, not on aryBarCode(j).
                         If Not dbDisp.bExNonQuery(clsSQL.dispense_insertDipsHist(sPatID, _
                                                                                  sRegID, _
                                                                                  sDispenseID, _
@@ -1631,16 +1625,12 @@ Public Class clsDispense
             Dim arryReturnValues As New ArrayList
             Dim aryCode() As String
 
-            ' bIsGs1Code and arryGenByGs1 describe the last code passed to validateTheCode, not
-            ' psBarCode. arryGenByGs1 is declared with nine slots, so Count is never 0 and this
-            ' branch always returns whenever the last code was GS1.
-            If bIsGs1Code Then
-                If arryGenByGs1.Count > 0 Then
-                    For Each newValues As String In arryGenByGs1
-                        arryReturnValues.Add(newValues)
-                    Next
-                    Return arryReturnValues
-                End If
+            ' A GS1 code gives its own fields, in the order of the delimited layout, with the
+            ' plain batch number.
+            Dim oGs1 As New DravovanGs1(psBarCode)
+            If oGs1.IsDravovanGs1Spec Then
+                arryReturnValues.AddRange(New String() {oGs1.HerbID, oGs1.BatchNo, oGs1.ExpiryDt.ToString("yyyyMMdd"), oGs1.Weight.ToString(), oGs1.Ratio.ToString(), oGs1.Sn, oGs1.PackNo, oGs1.LabelVer})
+                Return arryReturnValues
             End If
 
             If psBarCode.IndexOf(dtBarcode.Select("dynBar_name = 'delimiter'")(0)("dynBar_val")) <> -1 Then
