@@ -950,7 +950,7 @@ Public Class clsDispense
 
     Public Sub setDispenseNotice()
         Try
-            sNotice = readGenSetVal("dispense_notice")
+            sNotice = readGenSetVal("dispense_notice", True)
         Catch ex As Exception
             clsErrorLog.errLog(ex)
         End Try

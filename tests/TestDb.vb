@@ -4,7 +4,6 @@
 Public Module TestDb
 
     Public Const KEY As String = "clinic-key"
-    Private ReadOnly oRandom As New Random
 
     Public Function Query(ByVal psSQL As String, ByVal ParamArray paValues() As Object) As DataTable
         Return New DLL_Connection.clsDB(Command(psSQL, paValues)).DataTable
@@ -31,7 +30,7 @@ Public Module TestDb
     End Function
 
     ''' <summary>
-    ''' A registration of a day of its own (or of pdtDay) with one on-site dispense of two lines:
+    ''' A registration of a day of its own after 2030 (or of pdtDay) with one on-site dispense of two lines:
     ''' HerbA 6 g and HerbB 20 g, each herb with 100 in stock.
     ''' </summary>
     Public Class Visit
@@ -41,7 +40,7 @@ Public Module TestDb
         Public ReadOnly Day As Date
 
         Public Sub New(Optional ByVal piStatus As Integer = 7, Optional ByVal pdtDay As Date = Nothing)
-            Day = If(pdtDay = Nothing, New Date(2030, 1, 1).AddDays(oRandom.Next(20000)), pdtDay)
+            Day = If(pdtDay = Nothing, Value("SELECT GREATEST(IFNULL(MAX(reg_date), '2030-01-01'), '2030-01-01') + INTERVAL 1 DAY FROM registration"), pdtDay)
             Exec("INSERT INTO patient VALUES (@p0, TO_BASE64(AES_ENCRYPT('陳大文', @p1)), TO_BASE64(AES_ENCRYPT('Chan Tai Man', @p1)))", PatID, KEY)
             Exec("INSERT INTO registration (reg_id, pat_id, reg_date, regStatus_id) VALUES (@p0, @p1, @p2, @p3)", RegID, PatID, Day, piStatus)
             Exec("INSERT INTO consultation VALUES (@p0, @p1, '李醫師')", "C" & Id, RegID)
