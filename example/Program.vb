@@ -45,22 +45,20 @@ Module Program
                 Continue For
             End If
             Dim adBound() As Double = oDisp.calDispBound(dvDetail, dvHerb)
-            dvDetail.RowFilter = "herb_id = '" & dvHerb(0)("herb_id").ToString & "'"
-            Dim drvLine As DataRowView = dvDetail(0)
-            dvDetail.RowFilter = ""
+            Dim drLine As DataRow = dvDetail.Table.Select("herb_id = '" & dvHerb(0)("herb_id").ToString & "'")(0)
             ' Without a balance the code's weight is taken as weighed, else the prescribed quantity.
-            Dim dQty As Double = If(oDisp.Weight > 0, oDisp.Weight, CDbl(drvLine("dispenseDtl_pres_qty")))
+            Dim dQty As Double = If(oDisp.Weight > 0, oDisp.Weight, CDbl(drLine("dispenseDtl_pres_qty")))
             If dQty < adBound(0) OrElse dQty > adBound(1) Then
                 Console.WriteLine("  skipped: " & dQty & " lies outside " & adBound(0) & " to " & adBound(1))
                 Continue For
             End If
-            drvLine("dispenseDtl_status") = sDone
-            drvLine("dispenseDtl_dispense_qty") = dQty
-            drvLine("dispenseDtl_batch_no") = oDisp.BatchNo
-            drvLine("dispenseDtl_expiry_dt") = oDisp.ExpiryDt
-            drvLine("dispenseDtl_barcode") = oDisp.Barcode
-            drvLine("dispHist_barCode") &= oDisp.Barcode & ";"
-            Console.WriteLine("  " & drvLine("dispenseDtl_name").ToString & ": " & oDisp.getDispQtyValue(dQty) & " g of batch " & oDisp.BatchNo & ", expiry " & oDisp.ExpiryDt.ToString("yyyy-MM-dd"))
+            drLine("dispenseDtl_status") = sDone
+            drLine("dispenseDtl_dispense_qty") = dQty
+            drLine("dispenseDtl_batch_no") = oDisp.BatchNo
+            drLine("dispenseDtl_expiry_dt") = oDisp.ExpiryDt
+            drLine("dispenseDtl_barcode") = oDisp.Barcode
+            drLine("dispHist_barCode") &= oDisp.Barcode & ";"
+            Console.WriteLine("  " & drLine("dispenseDtl_name").ToString & ": " & oDisp.getDispQtyValue(dQty) & " g of batch " & oDisp.BatchNo & ", expiry " & oDisp.ExpiryDt.ToString("yyyy-MM-dd"))
         Next
 
         If Not oDisp.isCompleteAllDispDetail(dvDetail) Then

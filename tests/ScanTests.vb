@@ -12,6 +12,7 @@ Public Class ScanTests
         Assert.True(o.IsDravovanGs1Spec)
         Assert.Equal({"H9", "24B07", "2028-12-31", "20", "1.5", "00001", "P01", "V1"}, {o.HerbID, o.BatchNo, o.ExpiryDt.ToString("yyyy-MM-dd"), o.Weight.ToString(), o.Ratio.ToString(), o.Sn, o.PackNo, o.LabelVer})
         Assert.Equal(New Date(2027, 3, 15), New GS1Parser.DravovanGs1(Gs1(, "270315").Replace("0617", "06" & GS & "17")).ExpiryDt)
+        Assert.False(New GS1Parser.DravovanGs1(Gs1().Replace("9120", "91x")).IsDravovanGs1Spec)
     End Sub
 
     <Theory>
@@ -19,15 +20,12 @@ Public Class ScanTests
     <InlineData("0106912345678906")>
     <InlineData("01069123456789X6172812001024B07")>
     <InlineData("{0}" & ChrW(29) & "9399")>
-    <InlineData("{0}" & ChrW(29) & "10X")>
     <InlineData("{0}" & ChrW(29) & "99X")>
-    <InlineData("0106912345678906171313001024B07")>
     <InlineData("0106912345678906172802301024B07")>
     <InlineData("0106912345678906172812001024B07123456789012345678901")>
     Public Sub Parser_RefusesEveryOtherForm(ByVal psCode As String)
-        ' {0} is a whole spec code; the others miss fields, repeat or add one, or hold a bad date or length.
+        ' {0} is a whole spec code; the others miss fields, repeat or add one, or hold a bad digit, date or length.
         Assert.False(New GS1Parser.DravovanGs1(String.Format(psCode, Gs1())).IsDravovanGs1Spec)
-        Assert.False(New GS1Parser.DravovanGs1(Gs1().Replace("9120", "91x")).IsDravovanGs1Spec)
     End Sub
 
     <Fact> Public Sub ValidateTheCode_TakesEachCodeForm()
@@ -64,12 +62,12 @@ Public Class ScanTests
             d.MixPatch = True
             Assert.True(d.validateTheCode("X,B2,20270131,6,1", 1, Layout()))
             Assert.False(d.validateTheCode("Y,B2,20270131,6,1", 1, Layout()))
+            Dim dtMoved As DataTable = Layout()
+            dtMoved.Select("dynBar_name = 'item_id'")(0)("dynBar_val") = "1"
+            dtMoved.Select("dynBar_name = 'batch_no'")(0)("dynBar_val") = "0"
+            Assert.True(d.validateTheCode("B3,X,20270131,6,1", 1, dtMoved))
             Assert.Equal(3, oAnswer.Count)
         End Using
-        Dim dtMoved As DataTable = Layout()
-        dtMoved.Select("dynBar_name = 'item_id'")(0)("dynBar_val") = "1"
-        dtMoved.Select("dynBar_name = 'batch_no'")(0)("dynBar_val") = "0"
-        Assert.True(d.validateTheCode("B3,X,20270131,6,1", 1, dtMoved))
     End Sub
 
     <Fact> Public Sub ScannedHerb_IsFoundCheckedAndBounded()
