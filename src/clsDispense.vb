@@ -1014,7 +1014,7 @@ Public Class clsDispense
             Next
 
 
-            updateHerbDetail(odvDispDtl, psStaff, psStaffID, psStaffTC, psStaffSC, psStaffEN, pdtItemList, dtBarcode, piPayDisp)
+            Return updateHerbDetail(odvDispDtl, psStaff, psStaffID, psStaffTC, psStaffSC, psStaffEN, pdtItemList, dtBarcode, piPayDisp)
 
 
         Catch ex As Exception
@@ -1510,6 +1510,7 @@ Public Class clsDispense
                 ' the rows after it.
                 dbDisp.bExNonQuery(clsSQL.dispense_resetHerbDB(pdvDispDetail(i), psStaff), True, , "tcma")
             Next
+            Return True
         Catch ex As Exception
             clsErrorLog.errLog(ex)
             Return False
@@ -1521,6 +1522,7 @@ Public Class clsDispense
             For i As Integer = 0 To pdvDispDetail.Count - 1
                 dbDisp.bExNonQuery(clsSQL.dispense_recoverHerbStk(pdvDispDetail(i)), True, , "tcma")
             Next
+            Return True
 
         Catch ex As Exception
             clsErrorLog.errLog(ex)
@@ -1636,9 +1638,9 @@ Public Class clsDispense
             If psBarCode.IndexOf(dtBarcode.Select("dynBar_name = 'delimiter'")(0)("dynBar_val")) <> -1 Then
                 aryCode = psBarCode.Split(dtBarcode.Select("dynBar_name = 'delimiter'")(0)("dynBar_val"))
             Else
-                ' The pattern has no anchors and ignores case, so it matches whenever an 'a' or
-                ' 'A' appears at index 4 or later.
-                If (System.Text.RegularExpressions.Regex.IsMatch(psBarCode, ".{4}A.*", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) Then
+                ' The patterns ignore case and choose the form validateTheCode chooses: 'A' at index
+                ' 4, else at index 5.
+                If (System.Text.RegularExpressions.Regex.IsMatch(psBarCode, "^.{4}A.*", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) Then
                     Dim sy As String = "20" + psBarCode.Substring((psBarCode.Length - 2), 2)
                     Dim sm As String = psBarCode.Substring((psBarCode.Length - 4), 2)
                     Dim sd As String = "01"
@@ -1652,7 +1654,7 @@ Public Class clsDispense
                     ' The in-house form is returned as eight fields with the batch in slot 1 and
                     ' the formatted expiry in slot 2, the same slots the GS1 array uses.
                     aryCode = New String() {"", psBarCode.Substring(4, psBarCode.Length - 8), result.ToString(dtBarcode.Select("dynBar_name = 'expiry_date_format'")(0)("dynBar_val")), "", "", "", "", ""}
-                ElseIf (System.Text.RegularExpressions.Regex.IsMatch(psBarCode, ".{5}A.*", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) Then
+                ElseIf (System.Text.RegularExpressions.Regex.IsMatch(psBarCode, "^.{5}A.*", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) Then
                     Dim sy As String = "20" + psBarCode.Substring((psBarCode.Length - 2), 2)
                     Dim sm As String = psBarCode.Substring((psBarCode.Length - 4), 2)
                     Dim sd As String = "01"

@@ -44,6 +44,7 @@ Public Class ScanTests
         Assert.Equal({"", "A56789", "20280229", "", "", "", "", ""}, d.get2DBarCodeInsertData("1234A567890228").ToArray())
         Assert.True(d.validateTheCode("12345a67891127", 1, dtLayout))
         Assert.Equal({"12345", "a6789", "2027-11-30"}, {d.HerbID, d.BatchNo, d.ExpiryDt.ToString("yyyy-MM-dd")})
+        Assert.Equal({"", "a6789", "20271130", "", "", "", "", ""}, d.get2DBarCodeInsertData("12345a67891127").ToArray())
 
         Assert.True(d.validateTheCode("69012345678901", 1, dtLayout))
         Assert.Equal({"69012345678901", "69012345678901", "True"}, {d.HerbID, d.Barcode, d.Is1DCode.ToString})

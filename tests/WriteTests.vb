@@ -36,7 +36,7 @@ Public Class WriteTests
         Assert.Equal(8, v.Status())
 
         d.DispenseNo = "2"
-        d.compeleteDispInList(v.DispID, "2", "staff", "S1", "職員", "职员", "Staff", Nothing, "0")
+        Assert.True(d.compeleteDispInList(v.DispID, "2", "staff", "S1", "職員", "职员", "Staff", Nothing, "0"))
         Assert.Equal("已調配,0,0|已調配,0,0", Lines(v, 2))
         Assert.Equal({87.8, 60.0}, {Math.Round(v.Stock(v.HerbA), 6), v.Stock(v.HerbB)})
         Assert.Equal({9, 9}, {v.Status(2), v.Status()})
@@ -45,11 +45,11 @@ Public Class WriteTests
     <Fact> Public Sub Complete_GoesTo11ForCollection_And5ForPayDispense()
         Dim v As New Visit(7)
         Dim d = v.Dispenser(, , 1)
-        d.compeleteDispInList(v.DispID, "1", "staff", "S1", "職員", "职员", "Staff", Nothing, "0")
+        Assert.True(d.compeleteDispInList(v.DispID, "1", "staff", "S1", "職員", "职员", "Staff", Nothing, "0"))
         Assert.Equal({11, 11}, {v.Status(1), v.Status()})
         v = New Visit(7)
         d = v.Dispenser()
-        d.compeleteDispInList(v.DispID, "1", "staff", "S1", "職員", "职员", "Staff", Nothing, "0", 1)
+        Assert.True(d.compeleteDispInList(v.DispID, "1", "staff", "S1", "職員", "职员", "Staff", Nothing, "0", 1))
         Assert.Equal({5, 5}, {v.Status(1), v.Status()})
     End Sub
 
@@ -58,7 +58,7 @@ Public Class WriteTests
         Exec("UPDATE herb SET herb_stock = 19 WHERE herb_id = @p0", v.HerbB)
         Dim d = v.Dispenser()
         Using oAnswer As New Answer
-            d.compeleteDispInList(v.DispID, "1", "staff", "S1", "職員", "职员", "Staff", Nothing, "0")
+            Assert.False(d.compeleteDispInList(v.DispID, "1", "staff", "S1", "職員", "职员", "Staff", Nothing, "0"))
             Assert.Equal(1, oAnswer.Count)
         End Using
         Dim sPending As String = "未調配,0,0|未調配,0,0"
@@ -126,11 +126,11 @@ Public Class WriteTests
         Assert.Equal(106.0, v.Stock(v.HerbA))
 
         Dim dv As DataView = d.readDispenseDetail(v.DispID, "1", "0")
-        d.recoverHerbStock(dv, "staff")
+        Assert.True(d.recoverHerbStock(dv, "staff"))
         Assert.Equal({112.0, 120.0}, {v.Stock(v.HerbA), v.Stock(v.HerbB)})
         Assert.True(d.resetDispDetail(dv))
         Assert.Equal("已調配,6,B1,1|未調配,0,1", Lines(v))
-        d.dispense_resetHerbDB(dv, "staff")
+        Assert.True(d.dispense_resetHerbDB(dv, "staff"))
         Assert.Equal("未調配,0,1|未調配,0,1", Lines(v))
 
         Assert.True(d.rollbackRedispenseCount(db, v.PresID, 0))
