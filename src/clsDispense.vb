@@ -1806,7 +1806,7 @@ Public Class clsDispense
         Try
             dsConfig.ReadXml(sConfigPath)
             If dsConfig.Tables.Count = 0 Then
-                Return False
+                Return "沒有使用"
             Else
                 Dim dt As DataTable = dsConfig.Tables("setting")
                 rows = dt.Select("name = 'COMPort'")
