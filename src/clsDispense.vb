@@ -51,7 +51,7 @@ Public Class clsDispense
     Dim dbDisp As New DLL_Connection.clsDB
     Dim msLang As String = "tc"
     Dim msItemEngName As String
-    Dim miGuard As String = 0
+    Dim miGuard As Integer = 0
     Dim miBalance As String = "沒有使用"
     Dim dtBarcode As DataTable = Nothing
 
@@ -601,8 +601,7 @@ Public Class clsDispense
     End Function
 
     Public Function getRegLocationID(ByVal sDispId As String) As String
-        Dim oRegLocID As Object = dbDisp.sExReader(String.Format("SELECT * FROM dispense WHERE dispense_id='{0}'", Replace(sDispId, "'", "''")), "location_id")
-        Return oRegLocID
+        Return dbDisp.sExReader(String.Format("SELECT * FROM dispense WHERE dispense_id='{0}'", Replace(sDispId, "'", "''")), "location_id")
     End Function
 
     Public Function validateTheCode(ByVal psCode As String, ByVal piIsScanCode As Integer, ByVal pdtBarcode As DataTable) As Boolean
@@ -1420,7 +1419,6 @@ Public Class clsDispense
             clsErrorLog.errLog(ex)
             Return False
 
-        Finally
         End Try
     End Function
 
@@ -1758,10 +1756,8 @@ Public Class clsDispense
 
 
     Public Function dtRecoverStock(ByVal psDispID As String, ByVal psDispNo As String, ByVal psItemEngName As String) As DataTable
-        Dim db As DLL_Connection.clsDB = Nothing
         Try
-            db = New DLL_Connection.clsDB(clsSQL.dispense_readDispDetail(psDispID, psDispNo, psItemEngName))
-            Return db.DataTable
+            Return New DLL_Connection.clsDB(clsSQL.dispense_readDispDetail(psDispID, psDispNo, psItemEngName)).DataTable
         Catch ex As Exception
             clsErrorLog.errLog(ex)
             ' Returns an empty table rather than Nothing, so callers can loop over it without a
@@ -1827,13 +1823,11 @@ Public Class clsDispense
     End Function
 
     Public Function fetchDispInfo(ByVal psDispId As String, ByVal psDispNo As String) As DataTable
-        Dim dtDispInfo As DataTable = New DLL_Connection.clsDB(clsSQL.fetchDispInfo(psDispId, psDispNo)).DataTable
-        Return dtDispInfo
+        Return New DLL_Connection.clsDB(clsSQL.fetchDispInfo(psDispId, psDispNo)).DataTable
     End Function
 
     Public Function fetchDispDtl(ByVal psDispId As String, ByVal psDispNo As String) As DataTable
-        Dim dtDispDtl As DataTable = New DLL_Connection.clsDB(clsSQL.fetchDispDtl(psDispId, psDispNo)).DataTable
-        Return dtDispDtl
+        Return New DLL_Connection.clsDB(clsSQL.fetchDispDtl(psDispId, psDispNo)).DataTable
     End Function
 
     Function rollbackRedispenseCount(ByVal pdb As DLL_Connection.clsDB, ByVal ReDispID As String, ByVal RollbackTimes As Integer) As Boolean
