@@ -1,4 +1,4 @@
-''' <summary>J2 grid layouts, and the decryption of the patients' names.</summary>
+''' <summary>Grid layouts, and the decryption of the patients' names.</summary>
 Public Class GridTests
 
     ''' <summary>Each column as header:property:width, a hidden one as (property).</summary>

@@ -1,4 +1,4 @@
-''' <summary>J3 the day's worklist, J4 one dispense, J5 settings and the reads of J10.</summary>
+''' <summary>The day's worklist, one dispense, settings and the reads of medicine collection.</summary>
 Public Class ReadTests
 
     <Fact> Public Sub Worklist_dbType0_ListsTheDaysDispenses_AndDecryptsNamesInTheClient()

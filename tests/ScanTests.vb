@@ -1,4 +1,4 @@
-''' <summary>J6 scanning or typing an item, and the Dravovan GS1 parser.</summary>
+''' <summary>Scanning or typing an item, and the Dravovan GS1 parser.</summary>
 Public Class ScanTests
 
     Private Const GS As String = ChrW(29)

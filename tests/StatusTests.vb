@@ -1,4 +1,4 @@
-''' <summary>J1 status texts, and the database layer's rules that every job rests on.</summary>
+''' <summary>Status texts, and the database layer's rules that every job rests on.</summary>
 Public Class StatusTests
 
     <Fact> Public Sub StatusText_InEachLanguage_AndEmptyForAnUnknownRegistration()

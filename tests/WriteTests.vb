@@ -1,4 +1,4 @@
-''' <summary>J7 completing a dispense, J8 status changes, J9 undoing and the writes of J10.</summary>
+''' <summary>Completing a dispense, status changes, undoing and the writes of medicine collection.</summary>
 Public Class WriteTests
 
     ''' <summary>Marks a line as the dispensing screen does after a scan.</summary>
